@@ -33,18 +33,18 @@ Public Class BaseTable
             Using rd = cmd.ExecuteReader
                 If Not rd.HasRows Then Return Nothing
 
-                count = rd.FieldCount
-                debug.Descricao = $"{count} Registro(s) localizado(s)"
                 Dim dictionaryRow As Dictionary(Of String, Object)
 
                 While rd.Read
                     dictionaryRow = New Dictionary(Of String, Object)
-                    For campo = 0 To count - 1
+                    For campo = 0 To rd.FieldCount - 1
                         dictionaryRow.Add(rd.GetName(campo), rd(campo))
                     Next
                     dictionaryReg.Add(dictionaryRow)
 
                 End While
+                count = dictionaryReg.Count
+                debug.Descricao = $"{count} Registro(s) localizado(s)"
             End Using
 
             Return JsonConvert.SerializeObject(New With {
@@ -100,17 +100,17 @@ Public Class BaseTable
 
                 If Not rd.HasRows Then Return Nothing
 
-                count = rd.FieldCount
-                debug.Descricao = $"{count} Registro(s) localizado(s)"
                 Dim dictionaryRow As Dictionary(Of String, Object)
 
                 While rd.Read
                     dictionaryRow = New Dictionary(Of String, Object)
-                    For campo = 0 To count - 1
+                    For campo = 0 To rd.FieldCount - 1
                         dictionaryRow.Add(rd.GetName(campo), rd(campo))
                     Next
                     dictionaryReg.Add(dictionaryRow)
                 End While
+                count = dictionaryReg.Count
+                debug.Descricao = $"{count} Registro(s) localizado(s)"
             End Using
 
             Return JsonConvert.SerializeObject(New With {

@@ -10,7 +10,8 @@ Public Module CloudBase
     Public ModoRecovery As Boolean = False
     Private ReadOnly Property baseUrl As String
         Get
-            Dim url = "https://cloudweb.taltatix.com.br/api/"
+            ' The App.config key baseUrl wins; this address is the fallback.
+            Dim url = If(System.Configuration.ConfigurationManager.AppSettings("baseUrl"), "https://cloudweb.taltatix.com.br/api/")
 
             Return url
         End Get
