@@ -6,8 +6,11 @@ cd "$(dirname "$0")/.."
 bash scripts/build.sh || exit 1
 source scripts/services.sh
 PKGS="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')"
-RUNNER="$PKGS/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
-mono "$RUNNER" tests/bin/Release/CloudService.Tests.dll -noappdomain -parallel none 2>&1 | tee /tmp/cloudservice-tests.log
+# The runner runs beside the tests, so the program finds TALTATIX.UDL and App.config's settings.
+OUT=tests/bin/Release
+cp "$PKGS"/xunit.runner.console/2.9.3/tools/net48/* "$OUT"/
+cp src/App.config "$OUT"/xunit.console.exe.config
+mono "$OUT"/xunit.console.exe "$OUT"/CloudService.Tests.dll -noappdomain -parallel none "$@" 2>&1 | tee /tmp/cloudservice-tests.log
 rc=${PIPESTATUS[0]}
 line=$(grep -a "Total:" /tmp/cloudservice-tests.log | tail -1)
 num() { echo "$line" | sed -n "s/.*$1: \([0-9]*\).*/\1/p"; }

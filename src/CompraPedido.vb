@@ -378,7 +378,7 @@ Public Class CompraPedido
             If cancelRept Then financeiro("CANCELADO") = "S"
 
             financeiro("ID_COMPRA") = numero
-            NewObj = mCint(financeiro.GetValue("IDENTRADA")) = 0
+            NewObj = mCint(financeiro.GetValue("ID_DUPLPAG")) = 0
 
             cmd.CommandText = "SET DateFormat MDY; " &
                               IIf(NewObj,
@@ -631,7 +631,7 @@ Public Class CompraPedido
             If ItensAnteriores.Count > 0 Then
                 ' The same IDENTRADA from before this save. A new item has none, so its previous
                 ' quantity and value stay 0.
-                Dim itemAnterior As Object = ItensAnteriores.Where(Function(it) it("IDENTRADA") = itemEntrada.GetValue("IDENTRADA")).FirstOrDefault
+                Dim itemAnterior As IDictionary(Of String, Object) = ItensAnteriores.Cast(Of IDictionary(Of String, Object)).Where(Function(it) it("IDENTRADA") = itemEntrada.GetValue("IDENTRADA")).FirstOrDefault
                 If Not IsNothing(itemAnterior) Then
                     qntItemAnterior = mCdec(itemAnterior("QUANT").ToString().Replace(".", ",")) + (mCdec(itemAnterior("QUANV").ToString().Replace(".", ",")) * mCdec(itemAnterior("VOLUME").ToString().Replace(".", ",")))
                     vlrItemAnterior = mCdec(itemAnterior("VALOR").ToString().Replace(".", ","))
@@ -904,7 +904,7 @@ Public Class CompraPedido
     Private Function ColocaEspaco(value As String, lenght As Integer, Optional format As String = Nothing, Optional removePonto As Boolean = False) As String
         value = If(IsNothing(format),
                    mCstr(value).Trim,
-                   value = IIf(removePonto,
+                   IIf(removePonto,
                                mCdec(value).ToString(format).Replace(".", ""),
                                mCdec(value).ToString(format)))
 

@@ -220,7 +220,8 @@ Public Module Tradutor
         RemoverNolock(l)
         Top(l)
         Funcoes(l)
-        For i = 0 To l.Count - 1
+        Dim i = 0
+        While i < l.Count
             Dim t = l(i)
             If t.Eh("+") AndAlso ((i > 0 AndAlso l(i - 1).Tipo = TipoToken.Texto) OrElse (i + 1 < l.Count AndAlso l(i + 1).Tipo = TipoToken.Texto)) Then
                 l(i) = New Token(TipoToken.Simbolo, "||")
@@ -232,13 +233,15 @@ Public Module Tradutor
             ElseIf t.Tipo = TipoToken.Numero AndAlso t.Texto.StartsWith("0x", StringComparison.OrdinalIgnoreCase) Then
                 l(i) = New Token(TipoToken.Texto, $"'\x{t.Texto.Substring(2)}'::bytea")
             End If
-        Next
+            i += 1
+        End While
         If cabeca = "UPDATE" Then UpdateFrom(l)
-        For i = 0 To l.Count - 1
-            If l(i).Tipo = TipoToken.Param AndAlso Not l(i).Texto.StartsWith("@@") Then
-                Dim k = r.Params.FindIndex(Function(p) p.Equals(l(i).Texto, StringComparison.OrdinalIgnoreCase))
-                If k < 0 Then r.Params.Add(l(i).Texto) : k = r.Params.Count - 1
-                l(i) = New Token(TipoToken.Param, "$" & (k + 1))
+        For j = 0 To l.Count - 1
+            Dim nome = l(j).Texto
+            If l(j).Tipo = TipoToken.Param AndAlso Not nome.StartsWith("@@") Then
+                Dim k = r.Params.FindIndex(Function(p) p.Equals(nome, StringComparison.OrdinalIgnoreCase))
+                If k < 0 Then r.Params.Add(nome) : k = r.Params.Count - 1
+                l(j) = New Token(TipoToken.Param, "$" & (k + 1))
             End If
         Next
         r.Sql = Juntar(l)
