@@ -6,6 +6,8 @@ Imports NpgsqlTypes
 Public Class Executor
     Implements IDisposable
     Private ReadOnly pg As NpgsqlConnection
+    ''' <summary>SQLSERVER_STUB_LOG=1 prints each translated statement.</summary>
+    Private Shared ReadOnly Log As Boolean = Environment.GetEnvironmentVariable("SQLSERVER_STUB_LOG") = "1"
 
     Public Sub New()
         pg = New NpgsqlConnection(ConexaoPg)
@@ -65,6 +67,7 @@ Public Class Executor
             e.Done(0, 0, False)
             Return
         End If
+        If Log Then Console.WriteLine(t.Sql)
         Using c = NovoComando(t, params)
             Using r = c.ExecuteReader()
                 If r.FieldCount > 0 AndAlso Not t.Silencioso Then
