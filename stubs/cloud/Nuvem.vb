@@ -67,7 +67,11 @@ Public Class Nuvem
             Case "ConfirmaFornecedor" : Return Confirmar("FORNECED", corpo)
             Case "Restauracao"
                 Loja(Cod(corpo))
-                Return tabelas.Select(Function(t) New JObject(t) From {{"NumRecuperacao", linhas.LongCount(Function(x) x.Codloja = Cod(corpo) AndAlso x.Tabela = t("Nome").ToString())}}).ToList()
+                Dim lista = CType(tabelas.DeepClone(), JArray)
+                For Each t In lista
+                    t("NumRecuperacao") = linhas.LongCount(Function(x) x.Codloja = Cod(corpo) AndAlso x.Tabela = t("Nome").ToString())
+                Next
+                Return lista
             Case "RecuperaTable" : Return RecuperaTable(corpo)
             Case "Reset"
                 Dim c = Cod(corpo)
