@@ -50,6 +50,47 @@ Public Class RotinaTests
     End Function
 
     <Fact>
+    Public Sub InicioDaJanelaPrincipal()
+        LojaLimpa()
+        ' A known store: the first tick syncs at once and the timer goes on after it.
+        Dim fim As Boolean? = Nothing
+        Dim h As Rotina.FimDeRotinaEventHandler = Sub(r) fim = r
+        AddHandler Rotina.FimDeRotina, h
+        Principal.start()
+        While fim Is Nothing
+            Application.DoEvents()
+            Thread.Sleep(10)
+        End While
+        RemoveHandler Rotina.FimDeRotina, h
+        Assert.True(fim.Value)
+        Assert.True(Rotina.timeRotina.Enabled)
+        Rotina.timeRotina.Stop()
+
+        ' A store the cloud does not know: the message, then the configuration window.
+        Dim caixas = 0
+        Dim fechaCaixas As New Windows.Forms.Timer With {.Interval = 200}
+        AddHandler fechaCaixas.Tick, Sub()
+                                         For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.GetType().Name = "MessageBoxForm").ToList()
+                                             caixas += 1
+                                             f.Close()
+                                         Next
+                                     End Sub
+        fechaCaixas.Start()
+        Valor("UPDATE EMPRESA SET CODLOJA = @p0", CInt(Now.Ticks Mod 100000000) + 1000)
+        Rotina.InfoLoja = New Loja
+        Try
+            Principal.start()
+            Assert.True(caixas > 0)
+            Assert.True(CloudService.My.MyProject.Forms.FrmConfiguracao.Visible)
+            Assert.False(Rotina.timeRotina.Enabled)
+        Finally
+            fechaCaixas.Stop()
+            Valor("UPDATE EMPRESA SET CODLOJA = 1")
+            CloudService.My.MyProject.Forms.FrmConfiguracao.Hide()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub CriarBancoRegistraALoja()
         LojaLimpa()
         Assert.True(Rotina.InfoLoja.TemBanco)
