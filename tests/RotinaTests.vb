@@ -113,7 +113,7 @@ Public Class RotinaTests
         Dim arquivo = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "stubs", "cloud", "documentos", $"teste-{Guid.NewGuid()}.json")
         File.WriteAllText(arquivo, doc.ToString())
         Try
-            Assert.True(Rodar(Rotina.TypeRotina.LojaNuvem))
+            Assert.True(Rodar(Rotina.TypeRotina.LojaNuvem), Ultima())
         Finally
             File.Delete(arquivo)
         End Try
@@ -137,7 +137,7 @@ Public Class RotinaTests
         Valor("DELETE FROM PRODUTO WHERE CODIGO = 10")
         CloudBase.ModoRecovery = True
         Try
-            Assert.True(Rodar(Rotina.TypeRotina.LojaNuvem))
+            Assert.True(Rodar(Rotina.TypeRotina.LojaNuvem), Ultima())
         Finally
             CloudBase.ModoRecovery = False
         End Try

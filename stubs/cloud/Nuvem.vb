@@ -39,6 +39,14 @@ Public Class Nuvem
         pastaDocumentos = pasta
         Me.lote = lote
         tabelas = JArray.Parse(File.ReadAllText(arquivoTabelas))
+        ' semente.json beside the tables: stores and rows the cloud starts with ({Loja, NomeTabela, Registros}).
+        Dim semente = Path.Combine(Path.GetDirectoryName(arquivoTabelas), "semente.json")
+        If Not File.Exists(semente) Then Return
+        For Each item In JArray.Parse(File.ReadAllText(semente))
+            CriarBanco(item("Loja"))
+            item("Codloja") = item("Loja")("Codloja")
+            LojaNuvem(item)
+        Next
     End Sub
 
     Public Function Chamar(funcao As String, corpo As JToken) As Object
