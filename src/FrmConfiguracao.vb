@@ -54,7 +54,7 @@ Public Class FrmConfiguracao
                 Threading.Thread.Sleep(100)
             End While
         End If
-        ' The form stays disabled until the FimDeRotina handler turns it back on.
+        ' The form stays disabled until the FimDeRotina handler, or a refused password, turns it back on.
         Me.Enabled = False
     End Sub
 
@@ -95,6 +95,7 @@ Public Class FrmConfiguracao
             f.ShowDialog()
             If Not f.IsValidSenha Then
                 MsgBox("Senha incorreta.", MsgBoxStyle.Critical, "Cloud Service")
+                HabilitaForm()
                 Exit Sub
             End If
         End If
