@@ -1,5 +1,3 @@
-Imports System.Threading
-
 Public Class FrmConfiguracaoTests
 
     <Fact>
@@ -12,11 +10,12 @@ Public Class FrmConfiguracaoTests
         Dim responde As New Windows.Forms.Timer With {.Interval = 200}
         AddHandler responde.Tick, Sub()
                                       For Each f In Application.OpenForms.Cast(Of Form).ToList()
-                                          If TypeOf f Is FrmSenha Then
+                                          Dim senha = TryCast(f, FrmSenha)
+                                          If senha IsNot Nothing Then
                                               senhas += 1
-                                              cnpj = DirectCast(f, FrmSenha).TxCNPJ.Text
-                                              DirectCast(f, FrmSenha).TxSenha.Text = "9999"
-                                              DirectCast(f, FrmSenha).BtnOk.PerformClick()
+                                              cnpj = senha.TxCNPJ.Text
+                                              senha.TxSenha.Text = "9999"
+                                              senha.BtnOk.PerformClick()
                                           ElseIf f.GetType().Name = "MessageBoxForm" Then
                                               caixas += 1
                                               f.Close()
