@@ -174,8 +174,10 @@ Public Class BaseTable
             cmd.Transaction?.Rollback()
             Throw ex
         Finally
-            cmd.CommandText = "ENABLE TRIGGER ALL ON " & tbName
-            cmd.ExecuteNonQuery()
+            If cmd.Connection?.State = ConnectionState.Open Then
+                cmd.CommandText = "ENABLE TRIGGER ALL ON " & tbName
+                cmd.ExecuteNonQuery()
+            End If
             cmd.Connection?.Close()
         End Try
     End Sub

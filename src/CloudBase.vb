@@ -23,6 +23,7 @@ Public Module CloudBase
             Dim objReader As StreamReader
             objReader = New StreamReader(Path.GetDirectoryName(Application.ExecutablePath) & "\TALTATIX.UDL")
             Dim taltatixUdl As String = objReader.ReadToEnd()
+            objReader.Close()
             Dim inicioBaseW As Integer = InStr(taltatixUdl, "Initial Catalog=", CompareMethod.Binary) + 16
             Dim inicioIpServer As Integer = InStr(taltatixUdl, "Data Source=", CompareMethod.Binary) + 12
 

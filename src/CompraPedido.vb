@@ -388,13 +388,11 @@ Public Class CompraPedido
             cmd.Parameters.Clear()
 
             For Each campo In lCamposFiltrados
-                ' IMAGE columns are bound as VarBinary. Any value that is not a byte array is sent
-                ' as NULL.
+                ' IMAGE columns are bound as VarBinary with the bytes of the JSON's base64 text; a
+                ' null or missing value is sent as NULL.
                 If (ImagesTables("DUPLPAG")?.Contains(campo)).GetValueOrDefault = True Then
                     cmd.Parameters.Add($"@{campo}", SqlDbType.VarBinary).Value =
-                        If(financeiro.GetValue(campo).GetType Is GetType(Byte()),
-                           $"0x{BitConverter.ToString(CType(financeiro.GetValue(campo), Byte())).Replace("-", "")}",
-                           DBNull.Value)
+                        If(financeiro.GetValue(campo)?.ToObject(Of Byte()), DBNull.Value)
                 Else
                     cmd.Parameters.AddWithValue($"@{campo}", mCtype(financeiro.GetValue(campo), False))
                 End If
@@ -434,9 +432,7 @@ Public Class CompraPedido
                 For Each campo In lCamposFiltrados
                     If (ImagesTables("DUPLPAG")?.Contains(campo)).GetValueOrDefault = True Then
                         cmd.Parameters.Add($"@{campo}", SqlDbType.VarBinary).Value =
-                            If(ItemEstorno.GetValue(campo).GetType Is GetType(Byte()),
-                               $"0x{BitConverter.ToString(CType(ItemEstorno.GetValue(campo), Byte())).Replace("-", "")}",
-                               DBNull.Value)
+                            If(ItemEstorno.GetValue(campo)?.ToObject(Of Byte()), DBNull.Value)
                     Else
                         cmd.Parameters.AddWithValue($"@{campo}", mCtype(ItemEstorno.GetValue(campo), False))
                     End If
@@ -462,7 +458,7 @@ Public Class CompraPedido
                                   "UPDATE pdata SET IDDUPLPAG = @NewIdDuplpag WHERE IDDUPLPAG = @OldIdDuplpag And codloja = @Codloja; " &
                                   "UPDATE rdata SET IDDUPLPAG = @NewIdDuplpag WHERE IDDUPLPAG = @OldIdDuplpag And codloja = @Codloja; " &
                                   "UPDATE PagtoSaida SET IDDUPLPAG = @NewIdDuplpag WHERE IDDUPLPAG = @OldIdDuplpag And codloja = @Codloja; " &
-                                  "UPDATE saida SET IDDUPLPAGX = ISNULL(IDDUPLPAGX,'') + ',@NewIdDuplpag,' WHERE IdSaida IN (SELECT IdSaida FROM saida WHERE CHARINDEX(IDDUPLPAGX,',@OldIdDuplpag,') > 0 And codloja = @Codloja)"
+                                  "UPDATE saida SET IDDUPLPAGX = ISNULL(IDDUPLPAGX,'') + ',' + CONVERT(VARCHAR, @NewIdDuplpag) + ',' WHERE IdSaida IN (SELECT IdSaida FROM saida WHERE CHARINDEX(',' + CONVERT(VARCHAR, @OldIdDuplpag) + ',', IDDUPLPAGX) > 0 And codloja = @Codloja)"
 
                 cmd.ExecuteNonQuery()
             End If
@@ -554,9 +550,7 @@ Public Class CompraPedido
             For Each campo In lCamposFiltrados
                 If (ImagesTables("PRODUTO")?.Contains(campo)).GetValueOrDefault = True Then
                     cmd.Parameters.Add($"@{campo}", SqlDbType.VarBinary).Value =
-                        If(itemProduto.GetValue(campo).GetType Is GetType(Byte()),
-                           $"0x{BitConverter.ToString(CType(itemProduto.GetValue(campo), Byte())).Replace("-", "")}",
-                           DBNull.Value)
+                        If(itemProduto.GetValue(campo)?.ToObject(Of Byte()), DBNull.Value)
                 Else
                     cmd.Parameters.AddWithValue($"@{campo}", mCtype(itemProduto.GetValue(campo), False))
                 End If
@@ -572,7 +566,7 @@ Public Class CompraPedido
             cmd.ExecuteNonQuery()
             cmd.Parameters.Clear()
 
-            If Not IsNothing(gProdNFE) Then
+            If Not IsNothing(gProdNFE) AndAlso gProdNFE.ContainsKey(codProduto) Then
                 ' Looked up by the code as received (codProduto), because the links were grouped
                 ' before renumbering.
                 For Each prodNFE In gProdNFE(codProduto)
@@ -697,7 +691,7 @@ Public Class CompraPedido
                     If ehCompra Then
                         cmd.Parameters(1).Value = IIf(itemCancelado, (QuantEntrada) * -1, QuantEntrada - qntItemAnterior)
                     Else
-                        cmd.Parameters(2).Value = IIf(itemCancelado, QuantEntrada, QuantEntrada + qntItemAnterior)
+                        cmd.Parameters(2).Value = IIf(itemCancelado, QuantEntrada, QuantEntrada - qntItemAnterior)
                     End If
 
                     cmd.ExecuteNonQuery()
@@ -754,7 +748,7 @@ Public Class CompraPedido
 
             If ehCompra Then
                 cmd.Parameters.Add("@COMPRA", SqlDbType.Decimal).Value = IIf(itemCancelado, CompraQuantSaida, SaidaQuant)
-                cmd.Parameters.Add("@VCOMPRA", SqlDbType.Decimal).Value = IIf(itemCancelado, ValorTotalEntrada * -1, ValorTotalEntrada)
+                cmd.Parameters.Add("@VCOMPRA", SqlDbType.Decimal).Value = IIf(itemCancelado, ValorTotalEntrada * -1, ValorTotalEntrada - vlrItemAnterior)
 
                 cmd.Parameters.Add("@SAIDA", SqlDbType.Decimal).Value = 0
                 cmd.Parameters.Add("@VSAIDA", SqlDbType.Decimal).Value = 0
@@ -789,7 +783,7 @@ Public Class CompraPedido
             If ehCompra Then
                 cmd.Parameters.Add("@quant", SqlDbType.Decimal).Value = IIf(itemCancelado, (QuantEntrada) * -1, QuantEntrada - qntItemAnterior)
             Else
-                cmd.Parameters.Add("@quant", SqlDbType.Decimal).Value = IIf(itemCancelado, QuantEntrada, QuantEntrada + qntItemAnterior)
+                cmd.Parameters.Add("@quant", SqlDbType.Decimal).Value = IIf(itemCancelado, QuantEntrada, qntItemAnterior - QuantEntrada)
             End If
 
             cmd.ExecuteNonQuery()
@@ -831,7 +825,6 @@ Public Class CompraPedido
             cmd.Parameters.Add("@date", SqlDbType.DateTime).Value = DataCompra.ToShortDateString()
             cmd.Parameters.Add("@estoque", SqlDbType.Decimal).Value = IIf(itemCancelado, (QuantEntrada) * -1, QuantEntrada - qntItemAnterior)
             cmd.Parameters.Add("@pcompra", SqlDbType.Decimal).Value = (mCdec(itemEntrada.GetValue("TOTVALOR").ToString().Replace(".", ",")) +
-                                                                       mCdec(itemEntrada.GetValue("TOTVALOR").ToString().Replace(".", ",")) +
                                                                        mCdec(itemEntrada.GetValue("IPI").ToString().Replace(".", ",")) +
                                                                         mCdec(itemEntrada.GetValue("ICMSST").ToString().Replace(".", ","))) /
                                                                         QuantEntrada
@@ -854,9 +847,9 @@ Public Class CompraPedido
             End Using
 
             TotCusto = CDec(valorPCustoProdutoAtualizado) * QuantEntrada
-            ' For a purchase, the item's total cost is the new unit cost times the quantity. If
-            ' that comes to 0, the item's own TOTVALOR is used instead.
-            TotCusto = IIf(ehCompra, IIf(TotCusto = 0, mCdec(itemEntrada("TOTVALOR").ToString().Replace(".", ",")), TotCusto), valorPCustoProdutoAtualizado)
+            ' The item's total cost is the new unit cost times the quantity. For a purchase that
+            ' comes to 0, the item's own TOTVALOR is used instead.
+            TotCusto = IIf(ehCompra, IIf(TotCusto = 0, mCdec(itemEntrada("TOTVALOR").ToString().Replace(".", ",")), TotCusto), TotCusto)
 
             itemEntrada("TOTCUSTO") = TotCusto
 
@@ -880,13 +873,14 @@ Public Class CompraPedido
     End Sub
 
     ''' <summary>
-    ''' Runs on its own connection, outside the document's transaction.
+    ''' Runs on its own connection, outside the document's transaction, and reads without waiting
+    ''' for the rows that transaction has locked.
     ''' </summary>
     Private Function GetPCustoProduto(codigo As Integer) As Decimal
         Dim cmd As New SqlCommand
 
         Try
-            cmd.CommandText = "SELECT PCUSTO FROM Produto WHERE Codigo = " & codigo
+            cmd.CommandText = "SELECT PCUSTO FROM Produto (NOLOCK) WHERE Codigo = " & codigo
             cmd.Connection = GetConexao()
             cmd.Connection.Open()
             Return mCdec(cmd.ExecuteScalar)
@@ -1091,8 +1085,8 @@ Public Class CompraPedido
         ' Formulas are read through separate connections, because cmd's connection is busy with
         ' the transaction's statements while these readers stay open. These reads are not part of
         ' the transaction.
-        Using cmdPcusto As New SqlCommand With {
-            .Connection = GetConexao()
+        Using cnPcusto = GetConexao(), cmdPcusto As New SqlCommand With {
+            .Connection = cnPcusto
         }
             cmdPcusto.Connection.Open()
             If materiaPrimaDaFormula > 0 Then
@@ -1120,7 +1114,7 @@ Public Class CompraPedido
 
                         Using cmdTemp
                             cmdTemp.Connection.Open()
-                            Using rc As SqlDataReader = cmdTemp.ExecuteReader
+                            Using rc As SqlDataReader = cmdTemp.ExecuteReader(CommandBehavior.CloseConnection)
                                 While rc.Read
                                     SomaKgItens += mCdec(rc.Item("PCompra"))
                                     SomaUniItens += mCdec(rc.Item("PCusto"))
@@ -1153,14 +1147,14 @@ Public Class CompraPedido
                 End Using
             Else
                 If codproduto > 0 Then
-                    cmd.CommandText = $"SELECT Rendimento, Unidade, Tipo, ProcPerda FROM Produto WHERE Codigo={codproduto}"
+                    cmd.CommandText = $"SELECT Rendimento, Unidade, Tipo, PorcPerda FROM Produto WHERE Codigo={codproduto}"
                     Using r As SqlDataReader = cmd.ExecuteReader
                         If r.Read Then
                             tipoDivisorRendimento = mCstr(r.Item("Tipo")).ToUpper
                             ' A zero Rendimento or Unidade becomes 1, so the divisions below never
                             ' divide by zero.
                             fatorDivisorRendimento = IIf(mCdec(r.Item("Rendimento")) = 0, 1, mCdec(r.Item("Rendimento")))
-                            PorcPerdaProduto = mCdec(r.Item("ProcPerda"))
+                            PorcPerdaProduto = mCdec(r.Item("PorcPerda"))
                             fatorDivisorUnidade = IIf(mCdec(r.Item("Unidade")) = 0, 1, mCdec(r.Item("Unidade")))
                         Else
                             ' Defaults used when the product is not found.

@@ -9,6 +9,8 @@ Public Class Fornecedor
     'Nao pegar as colunas CODIGO E IDFORNECED, pois os numeros são 1,2,3,4,5
     'Pensado no Multiloja, mas tambem isolar o sequenciamento dos códigos 
     Private ReadOnly colsFornecedor As IList(Of String) = New List(Of String)
+    'Colunas IMAGE, que recebem os bytes do texto base64 do JSON
+    Private ReadOnly ImagesTables As IList(Of String) = New List(Of String)
 
     ''' <summary>
     ''' Column names are read once here, so columns added to FORNECED later are ignored until a new
@@ -28,7 +30,7 @@ Public Class Fornecedor
                 While dr.Read
                     colsFornecedor.Add(dr(0))
                     If mCstr(dr(1)) = "IMAGE" Then
-                        colsFornecedor.Add(dr(0))
+                        ImagesTables.Add(dr(0))
                     End If
                 End While
             End Using
@@ -52,10 +54,11 @@ Public Class Fornecedor
                               ", (SELECT COALESCE(MAX(CODIGO), 0) + 1 FROM FORNECED)); SELECT SCOPE_IDENTITY();"
 
             For Each col In colsFornecedor
-
-                cmd.Parameters.AddWithValue("@" & col, mCtype(forneced.GetValue(col), False))
-
-
+                If ImagesTables.Contains(col) Then
+                    cmd.Parameters.Add("@" & col, SqlDbType.VarBinary).Value = If(forneced.GetValue(col)?.ToObject(Of Byte()), DBNull.Value)
+                Else
+                    cmd.Parameters.AddWithValue("@" & col, mCtype(forneced.GetValue(col), False))
+                End If
             Next
 
             Dim identity As Long = mCint(cmd.ExecuteScalar)
@@ -92,7 +95,11 @@ Public Class Fornecedor
             cmd.Parameters.AddWithValue("@IDFORNECED", forneced.GetValue("IDFORNECED").ToString)
 
             For Each col In colsFornecedor
-                cmd.Parameters.AddWithValue("@" & col, mCtype(forneced.GetValue(col), False))
+                If ImagesTables.Contains(col) Then
+                    cmd.Parameters.Add("@" & col, SqlDbType.VarBinary).Value = If(forneced.GetValue(col)?.ToObject(Of Byte()), DBNull.Value)
+                Else
+                    cmd.Parameters.AddWithValue("@" & col, mCtype(forneced.GetValue(col), False))
+                End If
             Next
 
             cmd.ExecuteNonQuery()

@@ -55,15 +55,11 @@ Public Class RelacaoProduto
                               "VALUES (" & String.Join(",", colsProduto.Select(Function(c) $"@{c}")) &
                               ", (SELECT COALESCE(MAX(CODIGO), 0) + 1 FROM Produto)); SELECT SCOPE_IDENTITY();"
 
-            'Campos IMAGE: Se não tiver imagem, envia DBNull
-            'Não saberia converter JObject para IMAGEM
-            '... furar!
+            'Campos IMAGE: os bytes do texto base64 do JSON; se não tiver imagem, envia DBNull
             For Each col In colsProduto
                 If ImagesTables.Contains(col) Then
                     cmd.Parameters.Add("@" & col, SqlDbType.VarBinary).Value =
-                        If(produto.GetValue(col).GetType Is GetType(Byte()),
-                            "0x" & (BitConverter.ToString(CType(produto.GetValue(col), Byte())).Replace("-", "")),
-                            DBNull.Value)
+                        If(produto.GetValue(col)?.ToObject(Of Byte()), DBNull.Value)
                 Else
                     cmd.Parameters.AddWithValue("@" & col, mCtype(produto.GetValue(col), False))
                 End If

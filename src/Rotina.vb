@@ -155,12 +155,15 @@ Public Module Rotina
             ' Stopped before the run so a slow sync is not interrupted by the next tick.
             timeRotina.Stop()
             ' The timer restarts only when a routine ends while the configuration window is
-            ' closed, so a sync never overlaps the next tick.
-            AddHandler FimDeRotina, Sub(result As Boolean)
-                                        If Not FrmConfiguracao.Visible Then timeRotina.Start()
-                                    End Sub
+            ' closed, so a sync never overlaps the next tick. The handler is attached once.
+            RemoveHandler FimDeRotina, AddressOf ReiniciaTimer
+            AddHandler FimDeRotina, AddressOf ReiniciaTimer
             backWork.RunWorkerAsync(TypeRotina.LojaNuvem)
         End If
+    End Sub
+
+    Private Sub ReiniciaTimer(result As Boolean)
+        If Not FrmConfiguracao.Visible Then timeRotina.Start()
     End Sub
 
 #Region "Criando o Banco De Dados"
@@ -409,7 +412,7 @@ Public Module Rotina
             backWork.ReportProgress(100, New TypeProgress With {.Acao = "Reset", .Img = My.Resources.cloud, .Descricao = MsgReset})
             Return MsgReset
         Catch ex As Exception
-            Return ex.Message
+            Return "Erro ao Resetar Nuvem. Detalhes:" & ex.Message
         End Try
     End Function
 #End Region

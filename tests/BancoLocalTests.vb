@@ -97,25 +97,37 @@ Public Class BancoLocalTests
     Public Sub FornecedorInsereEAtualiza()
         Limpar("FORNECED")
         Valor("INSERT INTO FORNECED (CODIGO, NOME) VALUES (7, 'Antigo')")
-        Dim f = JObject.Parse("{""NOME"": ""Novo"", ""CGC"": ""1"", ""IDFORNECEDSMALLOFFICE"": 33}")
-        Dim forn As New Fornecedor
-        forn.Insere(f)
-        Assert.Equal(8L, CLng(f("CODIGO")))
-        Assert.Equal("Novo", Valor("SELECT NOME FROM FORNECED WHERE IDFORNECED = @p0", CInt(f("IDFORNECED"))))
-        f("NOME") = "Mudou"
-        forn.Atualiza(f)
-        Assert.Equal("Mudou", Valor("SELECT NOME FROM FORNECED WHERE CODIGO = 8"))
+        ' An IMAGE column, as a store's FORNECED may have: its base64 text is stored as bytes.
+        Valor("ALTER TABLE FORNECED ADD COLUMN LOGO bytea")
+        Try
+            Dim f = JObject.Parse("{""NOME"": ""Novo"", ""CGC"": ""1"", ""IDFORNECEDSMALLOFFICE"": 33, ""LOGO"": ""AQID""}")
+            Dim forn As New Fornecedor
+            forn.Insere(f)
+            Assert.Equal(8L, CLng(f("CODIGO")))
+            Assert.Equal("Novo", Valor("SELECT NOME FROM FORNECED WHERE IDFORNECED = @p0", CInt(f("IDFORNECED"))))
+            f("NOME") = "Mudou"
+            f("LOGO") = "BAU="
+            forn.Atualiza(f)
+            Assert.Equal("Mudou", Valor("SELECT NOME FROM FORNECED WHERE CODIGO = 8"))
+            Assert.Equal(New Byte() {4, 5}, CType(Valor("SELECT LOGO FROM FORNECED WHERE CODIGO = 8"), Byte()))
+        Finally
+            Valor("ALTER TABLE FORNECED DROP COLUMN LOGO")
+        End Try
     End Sub
 
     <Fact>
     Public Sub RelacaoProdutoInsereEAtualiza()
         Limpar("PRODUTO")
         Produto("existente", "Y")
-        Dim p = JObject.Parse("{""NOME"": ""Relacionado"", ""PVENDA"": 12.5, ""FOTO"": null, ""IDPRODUTOSMALLOFFICE"": 44}")
+        Dim p = JObject.Parse("{""NOME"": ""Relacionado"", ""PVENDA"": 12.5, ""FOTO"": ""AQID"", ""IDPRODUTOSMALLOFFICE"": 44}")
         Dim rel As New RelacaoProduto
         rel.Insere(p)
         Assert.Equal(2L, CLng(p("CODIGO")))
         Assert.Equal(12.5D, CDec(Valor("SELECT PVENDA FROM PRODUTO WHERE IDPRODUTO = @p0", CInt(p("IDPRODUTO")))))
+        Assert.Equal(New Byte() {1, 2, 3}, CType(Valor("SELECT FOTO FROM PRODUTO WHERE CODIGO = 2"), Byte()))
+        ' Without the key, the image is stored empty.
+        rel.Insere(JObject.Parse("{""NOME"": ""Sem foto""}"))
+        Assert.Equal(DBNull.Value, Valor("SELECT FOTO FROM PRODUTO WHERE CODIGO = 3"))
         p("PVENDA") = 20.75
         rel.Atualiza(p)
         Assert.Equal(20.75D, CDec(Valor("SELECT PVENDA FROM PRODUTO WHERE CODIGO = 2")))

@@ -23,7 +23,7 @@ Public Class CompraPedidoTests
 
     Public Shared Sub LimparDocumentos()
         Limpar("COMPRA", "ENTRADA", "DUPLPAG", "CAIXO", "CHEQUE", "PRODUTO", "PRODUTO_NFE", "FORNECED", "CLIENTES", "TRANSPORTADORA",
-               "ESTOQUEDIA", "ESTOQUEDIADEPTO", "ESTDEPTO", "ETIQUETA")
+               "ESTOQUEDIA", "ESTOQUEDIADEPTO", "ESTDEPTO", "ETIQUETA", "ESTOQUE", "SAIDA", "VALES")
         Valor("INSERT INTO ESTDEPTO (PRODUTO, GRUPO, ESTOQUE) VALUES (900, '1', 0)")
         Valor("INSERT INTO ETIQUETA (CODIGO, QUANT) VALUES (900, 0)")
         Valor("INSERT INTO FORNECED (CODIGO, NOME) VALUES (1, 'Cadastrado')")
@@ -39,6 +39,10 @@ Public Class CompraPedidoTests
         LimparDocumentos()
         Rotina.InfoLoja.Codloja = 1
         Dim doc = Documento("C", "1001", 10)
+        ' Images come as base64 text; a new product may have no invoice link.
+        doc("FINANCEIRO")(0)("COMPROVANTE") = "AQID"
+        doc("PRODUTOS")(0)("FOTO") = "BAU="
+        doc("PRODUTOS").Last.AddAfterSelf(JObject.Parse("{""IDPRODUTO"": 0, ""CODIGO"": 901, ""IDPRODUTOSMALLOFFICE"": 9002, ""NOME"": ""Sem vínculo""}"))
         Dim dbug As New Rotina.TypeProgress
         Call New CompraPedido().ConfereCompraPedido(doc, dbug)
 
@@ -50,11 +54,13 @@ Public Class CompraPedidoTests
         Assert.Equal(1L, Valor("SELECT COUNT(1) FROM CAIXO WHERE ID_DUPLPAG = @p0 AND ID_CHEQUE > 0", idDup))
         Assert.Equal(1L, Valor("SELECT COUNT(1) FROM CHEQUE c JOIN DUPLPAG d ON d.ID_CHEQUE = c.ID_CHEQUE WHERE d.ID_DUPLPAG = @p0", idDup))
         Assert.Equal(1L, Valor("SELECT COUNT(1) FROM PRODUTO_NFE WHERE PRODUTO = 900 AND FORNECEDOR = 2"))
-        ' Stock, purchase price ((TOTVALOR + TOTVALOR + IPI + ICMSST) / quantity), cost and margin.
+        Assert.Equal(1L, Valor("SELECT COUNT(1) FROM PRODUTO WHERE CODIGO = 901"))
+        Assert.Equal(New Byte() {4, 5}, CType(Valor("SELECT FOTO FROM PRODUTO WHERE CODIGO = 900"), Byte()))
+        ' Stock, purchase price ((TOTVALOR + IPI + ICMSST) / quantity), cost and margin.
         Assert.Equal(10D, Num("SELECT ESTOQUE FROM PRODUTO WHERE CODIGO = 900"))
-        Assert.Equal(10D, Num("SELECT PCOMPRA FROM PRODUTO WHERE CODIGO = 900"))
-        Assert.Equal(10D, Num("SELECT PCUSTO FROM PRODUTO WHERE CODIGO = 900"))
-        Assert.Equal(50D, Num("SELECT PLUCRO FROM PRODUTO WHERE CODIGO = 900"))
+        Assert.Equal(5D, Num("SELECT PCOMPRA FROM PRODUTO WHERE CODIGO = 900"))
+        Assert.Equal(5D, Num("SELECT PCUSTO FROM PRODUTO WHERE CODIGO = 900"))
+        Assert.Equal(75D, Num("SELECT PLUCRO FROM PRODUTO WHERE CODIGO = 900"))
         Assert.Equal(10D, Num("SELECT COMPRA FROM ESTOQUEDIA WHERE PRODUTO = 900"))
         Assert.Equal(10D, Num("SELECT FINAL FROM ESTOQUEDIA WHERE PRODUTO = 900"))
         Assert.Equal(10D, Num("SELECT COMPRA FROM ESTOQUEDIADEPTO WHERE PRODUTO = 900 AND DEPTO = '1'"))
@@ -70,7 +76,9 @@ Public Class CompraPedidoTests
         Call New CompraPedido().ConfereCompraPedido(doc, dbug)
         Assert.Equal(14D, Num("SELECT ESTOQUE FROM PRODUTO WHERE CODIGO = 900"))
         Assert.Equal(14D, Num("SELECT COMPRA FROM ESTOQUEDIA WHERE PRODUTO = 900"))
+        Assert.Equal(50D, Num("SELECT VCOMPRA FROM ESTOQUEDIA WHERE PRODUTO = 900"))
         Assert.Equal(1L, Valor("SELECT COUNT(1) FROM DUPLPAG"))
+        Assert.Equal(New Byte() {1, 2, 3}, CType(Valor("SELECT COMPROVANTE FROM DUPLPAG"), Byte()))
 
         ' Repeated fiscal number from the same supplier: stored cancelled, no stock moved.
         Dim rep = Documento("C", "1001", 5, False)
@@ -85,13 +93,65 @@ Public Class CompraPedidoTests
     Public Sub VendaBaixaEstoque()
         LimparDocumentos()
         Rotina.InfoLoja.Codloja = 1
-        Valor("INSERT INTO PRODUTO (CODIGO, NOME, TIPO, ESTOQUE, PVENDA) VALUES (900, 'Existente', 'UN', 10, 20)")
+        Valor("INSERT INTO PRODUTO (CODIGO, NOME, TIPO, ESTOQUE, PVENDA, PCUSTO) VALUES (900, 'Existente', 'UN', 10, 20, 4)")
         Dim doc = Documento("V", "2001", 3, False)
         Call New CompraPedido().ConfereCompraPedido(doc, New Rotina.TypeProgress)
         Assert.Equal(7D, Num("SELECT ESTOQUE FROM PRODUTO WHERE CODIGO = 900"))
         Assert.Equal(7D, Num("SELECT FINAL FROM ESTOQUEDIA WHERE PRODUTO = 900"))
+        Assert.Equal(-3D, Num("SELECT QUANT FROM ETIQUETA WHERE CODIGO = 900"))
+        Assert.Equal(12D, Num("SELECT TOTCUSTO FROM ENTRADA"))
         Assert.Equal(1L, Valor("SELECT COUNT(1) FROM CLIENTES WHERE CODIGO = 2"))
+
+        ' Edited from 3 to 5: stock, label and department move by the difference.
+        doc("ITENSENTRADA")(0)("QUANT") = 5
+        Call New CompraPedido().ConfereCompraPedido(doc, New Rotina.TypeProgress)
+        Assert.Equal(5D, Num("SELECT ESTOQUE FROM PRODUTO WHERE CODIGO = 900"))
+        Assert.Equal(-5D, Num("SELECT QUANT FROM ETIQUETA WHERE CODIGO = 900"))
+        Assert.Equal(5D, Num("SELECT SAIDA FROM ESTOQUEDIADEPTO WHERE PRODUTO = 900"))
+        Assert.Equal(-5D, Num("SELECT ESTOQUE FROM ESTDEPTO WHERE PRODUTO = 900"))
     End Sub
+
+    <Fact>
+    Public Sub PagavelBaixadoCanceladoGeraEstorno()
+        LimparDocumentos()
+        Rotina.InfoLoja.Codloja = 1
+        Dim doc = Documento("C", "5001", 2)
+        Call New CompraPedido().ConfereCompraPedido(doc, New Rotina.TypeProgress)
+        Dim antigo = CInt(doc("FINANCEIRO")(0)("ID_DUPLPAG"))
+        Valor("INSERT INTO SAIDA (IDDUPLPAGX, CODLOJA) VALUES (@p0, 1)", $",{antigo},")
+        Valor("INSERT INTO VALES (IDDUPLPAG, CODLOJA) VALUES (@p0, 1)", antigo)
+
+        doc("COMPRA")("CANCELADO") = "S"
+        Call New CompraPedido().ConfereCompraPedido(doc, New Rotina.TypeProgress)
+        Dim novo = CInt(Valor("SELECT MAX(ID_DUPLPAG) FROM DUPLPAG"))
+        Assert.NotEqual(antigo, novo)
+        Assert.Equal(novo, CInt(Valor("SELECT IDDUPLPAG FROM VALES")))
+        Assert.Equal($",{antigo},,{novo},", Valor("SELECT IDDUPLPAGX FROM SAIDA"))
+    End Sub
+
+    <Fact>
+    Public Sub CompraDeFormulaRecalculaCustoSemPrenderConexoes()
+        LimparDocumentos()
+        Rotina.InfoLoja.Codloja = 1
+        ' 900 is a formula by the kilo (1000 g, 10% loss) of 500 g of 901, and goes into 950.
+        Valor("INSERT INTO PRODUTO (CODIGO, NOME, TIPO, PVENDA, RENDIMENTO, UNIDADE, PORCPERDA) VALUES (900, 'Fórmula', 'KG', 20, 1000, 1, 10)")
+        Valor("INSERT INTO PRODUTO (CODIGO, NOME, TIPO, PCOMPRA) VALUES (901, 'Ingrediente', 'KG', 2)")
+        Valor("INSERT INTO ESTOQUE (CODIGO, ING, RENDIMENTO) VALUES (900, 901, 500)")
+        Valor("INSERT INTO ESTOQUE (CODIGO, ING, RENDIMENTO) VALUES (950, 900, 1)")
+        SqlClient.SqlConnection.ClearAllPools()
+        Dim antes = ConexoesAbertas()
+        Call New CompraPedido().ConfereCompraPedido(Documento("C", "6001", 10, False), New Rotina.TypeProgress)
+        ' 500 g at 2 over the 900 g left after the loss.
+        Assert.Equal(1.1111D, Num("SELECT PCOMPRA FROM PRODUTO WHERE CODIGO = 900"))
+        Assert.Equal(0.5D, Num("SELECT DOSAG FROM ESTOQUE WHERE CODIGO = 900"))
+        SqlClient.SqlConnection.ClearAllPools()
+        Assert.Equal(antes, ConexoesAbertas())
+    End Sub
+
+    Private Shared Function ConexoesAbertas() As Integer
+        Return Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().
+            Count(Function(c) c.RemoteEndPoint.Port = 1433 AndAlso c.State = Net.NetworkInformation.TcpState.Established)
+    End Function
 
     <Fact>
     Public Sub FalhaDesfazODocumentoInteiro()

@@ -164,6 +164,7 @@ Public Class RotinaTests
         Rotina.InfoLoja.Codloja = 999999
         Assert.False(Rodar(Rotina.TypeRotina.LojaNuvem))
         Assert.Contains(Principal.DgvRelatorio.Rows.Cast(Of DataGridViewRow), Function(r) CStr(r.Cells(0).Value).EndsWith("Loja 999999 não possui banco na nuvem."))
+        Assert.False(Rodar(Rotina.TypeRotina.Reset))
     End Sub
 
     <Fact>
