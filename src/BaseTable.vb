@@ -189,13 +189,13 @@ Public Class BaseTable
             cmd.Connection = CloudBase.GetConexao()
             cmd.Connection.Open()
 
-            Dim listColuns As New List(Of String)
+            Dim listColunas As New List(Of String)
             Using rd = cmd.ExecuteReader
                 While rd.Read
-                    listColuns.Add(rd(0))
+                    listColunas.Add(rd(0))
                 End While
             End Using
-            Return listColuns
+            Return listColunas
         Catch ex As Exception
             Throw ex
         Finally

@@ -128,7 +128,7 @@ Public Class CompraPedido
             ' The stored items are read before the transaction starts, so they show the state
             ' before this save. Stock later posts only the difference between old and new
             ' quantities.
-            Dim itensAnteiores As List(Of Object) = IIf(numero > 0,
+            Dim itensAnteriores As List(Of Object) = IIf(numero > 0,
                                                         GetItensEntrada(numero),
                                                         New List(Of Object))
 
@@ -199,7 +199,7 @@ Public Class CompraPedido
                 Dim dataCompra As DateTime = objCompra("DATACOMPRA")
                 Dim ehCompra As Boolean = empresa = "C"
 
-                RegistraEstoqueDia(cmd, dataCompra, ehCompra, compPedido("ITENSENTRADA"), itensAnteiores)
+                RegistraEstoqueDia(cmd, dataCompra, ehCompra, compPedido("ITENSENTRADA"), itensAnteriores)
                 RegistraCaixoCheque(cmd, compPedido("FINANCEIRO"))
             End If
 
@@ -895,14 +895,14 @@ Public Class CompraPedido
     ''' Right-aligns a value in a fixed width. For example, "42" in width 7 becomes five spaces
     ''' followed by 42. A longer value keeps only its rightmost characters.
     ''' </summary>
-    Private Function ColocaEspaco(value As String, lenght As Integer, Optional format As String = Nothing, Optional removePonto As Boolean = False) As String
+    Private Function ColocaEspaco(value As String, length As Integer, Optional format As String = Nothing, Optional removePonto As Boolean = False) As String
         value = If(IsNothing(format),
                    mCstr(value).Trim,
                    IIf(removePonto,
                                mCdec(value).ToString(format).Replace(".", ""),
                                mCdec(value).ToString(format)))
 
-        Return Right(Space(lenght) & value, lenght)
+        Return Right(Space(length) & value, length)
     End Function
 
     ''' <summary>
