@@ -11,9 +11,7 @@ Public Module CloudBase
     Private ReadOnly Property baseUrl As String
         Get
             ' The App.config key baseUrl wins; this address is the fallback.
-            Dim url = If(System.Configuration.ConfigurationManager.AppSettings("baseUrl"), "https://cloudweb.taltatix.com.br/api/")
-
-            Return url
+            Return If(System.Configuration.ConfigurationManager.AppSettings("baseUrl"), "https://cloudweb.taltatix.com.br/api/")
         End Get
     End Property
 
@@ -24,7 +22,6 @@ Public Module CloudBase
             objReader = New StreamReader(Path.GetDirectoryName(Application.ExecutablePath) & "\TALTATIX.UDL")
             Dim taltatixUdl As String = objReader.ReadToEnd()
             objReader.Close()
-            Dim inicioBaseW As Integer = InStr(taltatixUdl, "Initial Catalog=", CompareMethod.Binary) + 16
             Dim inicioIpServer As Integer = InStr(taltatixUdl, "Data Source=", CompareMethod.Binary) + 12
 
             ' The server name is all text after "Data Source=" except the final character, with
@@ -120,7 +117,7 @@ Public Module CloudBase
         Else
             ' Numbers are reparsed under the current culture and written in en-US, so under a
             ' comma-decimal culture Double 12.5 becomes "12.5".
-            Dim converted As String = Convert.ToString(If("Decimal,Double,Int16,Int32,Int64".Contains(value.GetType.Name), CType(mCdec(value.ToString.Replace(".", ",")), Object), value), New Globalization.CultureInfo("en-US"))
+            Dim converted As String = Convert.ToString(If("Decimal,Double,Int16,Int32,Int64".Contains(value.GetType.Name), mCdec(value.ToString.Replace(".", ",")), value), New Globalization.CultureInfo("en-US"))
             ' Single quotes are doubled for SQL, so d'agua becomes 'd''agua'.
             mCtype = If(aspas, "'" + converted.Replace("'", "''") + "'", converted)
         End If
@@ -135,9 +132,6 @@ Public Class WCliente
     ''' Milliseconds: 300000 is five minutes.
     ''' </summary>
     Public TimeOut As Integer = 300000
-
-    Public Sub New()
-    End Sub
 
     Protected Overrides Function GetWebRequest(ByVal address As System.Uri) As System.Net.WebRequest
         Dim result As System.Net.WebRequest = MyBase.GetWebRequest(address)

@@ -635,7 +635,7 @@ Public Class CompraPedido
             Dim PCustoProduto = GetPCustoProduto(itemEntrada.GetValue("CODPROD"))
 
             Dim ProdutoEntrada As Integer = itemEntrada.GetValue("CODPROD")
-            Dim TotCusto As Decimal = mCdec(itemEntrada.GetValue("QUANT").ToString().Replace(".", ",")) * mCdec(PCustoProduto)
+            Dim TotCusto As Decimal = mCdec(itemEntrada.GetValue("QUANT").ToString().Replace(".", ",")) * PCustoProduto
 
             ' Quantity is loose units plus packs times units per pack. For example, QUANT 2, QUANV
             ' 3 and VOLUME 12 give 38.
@@ -846,7 +846,7 @@ Public Class CompraPedido
                 valorPCustoProdutoAtualizado = mCdec(reader("pcusto"))
             End Using
 
-            TotCusto = CDec(valorPCustoProdutoAtualizado) * QuantEntrada
+            TotCusto = valorPCustoProdutoAtualizado * QuantEntrada
             ' The item's total cost is the new unit cost times the quantity. For a purchase that
             ' comes to 0, the item's own TOTVALOR is used instead.
             TotCusto = IIf(ehCompra, IIf(TotCusto = 0, mCdec(itemEntrada("TOTVALOR").ToString().Replace(".", ",")), TotCusto), TotCusto)
