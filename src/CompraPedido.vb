@@ -129,8 +129,8 @@ Public Class CompraPedido
             ' before this save. Stock later posts only the difference between old and new
             ' quantities.
             Dim itensAnteriores As List(Of Object) = IIf(numero > 0,
-                                                        GetItensEntrada(numero),
-                                                        New List(Of Object))
+                                                         GetItensEntrada(numero),
+                                                         New List(Of Object))
 
             ' From here on, every helper must use this same cmd so its statements join the
             ' transaction.
