@@ -632,6 +632,13 @@ Public Class CompraPedido
                 End If
             End If
 
+            ' RegistraProduto may have given the item's product a new code in Entrada, so the
+            ' item's product is read back from its row.
+            cmd.CommandText = "SELECT CodProd FROM Entrada WHERE IdEntrada=@IdEntrada"
+            cmd.Parameters.Clear()
+            cmd.Parameters.Add("@IdEntrada", SqlDbType.Int).Value = mCint(itemEntrada.GetValue("IDENTRADA"))
+            itemEntrada("CODPROD") = mCint(cmd.ExecuteScalar)
+
             Dim PCustoProduto = GetPCustoProduto(itemEntrada.GetValue("CODPROD"))
 
             Dim ProdutoEntrada As Integer = itemEntrada.GetValue("CODPROD")

@@ -90,6 +90,17 @@ Public Class CompraPedidoTests
     End Sub
 
     <Fact>
+    Public Sub ProdutoNovoComCodigoOcupadoRecebeOEstoque()
+        LimparDocumentos()
+        Rotina.InfoLoja.Codloja = 1
+        Valor("INSERT INTO PRODUTO (CODIGO, NOME, TIPO, ESTOQUE) VALUES (900, 'Existente', 'UN', 0)")
+        Call New CompraPedido().ConfereCompraPedido(Documento("C", "8001", 6), New Rotina.TypeProgress)
+        ' The new product takes the next code (901) and carries the purchase; 900 stays as it was.
+        Assert.Equal(6D, Num("SELECT ESTOQUE FROM PRODUTO WHERE CODIGO = 901"))
+        Assert.Equal(0D, Num("SELECT ESTOQUE FROM PRODUTO WHERE CODIGO = 900"))
+    End Sub
+
+    <Fact>
     Public Sub VendaBaixaEstoque()
         LimparDocumentos()
         Rotina.InfoLoja.Codloja = 1
